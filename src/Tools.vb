@@ -67,10 +67,11 @@ Public Class Tools
    End Function
 
    ''' <summary>
-   ''' The path comes from the calling assembly's CodeBase, so it is the caller's folder.
+   ''' The path comes from the calling assembly's CodeBase, a file URI whose local path is taken,
+   ''' so it is the caller's folder.
    ''' </summary>
    Public Shared Function GetApplicationPath() As String
-      Return IO.Path.GetDirectoryName(System.Reflection.Assembly.GetCallingAssembly.GetName.CodeBase)
+      Return IO.Path.GetDirectoryName(New Uri(System.Reflection.Assembly.GetCallingAssembly.GetName.CodeBase).LocalPath)
    End Function
 
    ''' <summary>
@@ -82,9 +83,9 @@ Public Class Tools
 
    Public Shared Function StringToDate(ByVal wString As String) As Date
       Dim wDateString As String
-      ' Reorders yyyyMMdd into dd/MM/yyyy. CDate parses that in the current culture's date order,
-      ' so the input must be eight digits laid out as yyyyMMdd.
-      wDateString = Mid(wString, 7, 2) & "/" & Mid(wString, 5, 2) & "/" & Left(wString, 4)
+      ' Reorders yyyyMMdd into yyyy-MM-dd, which CDate reads the same in every culture, so the
+      ' input must be eight digits laid out as yyyyMMdd.
+      wDateString = Left(wString, 4) & "-" & Mid(wString, 5, 2) & "-" & Mid(wString, 7, 2)
       Return CDate(wDateString)
    End Function
 
