@@ -79,10 +79,10 @@ Public Class Registry
       Select Case lType
          Case REG_SZ
             ' The buffer length in characters is taken from the byte count, which leaves spare
-            ' room.
+            ' room. The text is cut at its terminator, so that room is not returned.
             sValue = New String(" "c, cch + 10)
             lrc = RegQueryValueExString(lhKey, szValueName, 0&, lType, sValue, cch)
-            If lrc = ERROR_NONE Then vValue = sValue Else vValue = ""
+            If lrc = ERROR_NONE Then vValue = Split(sValue, Chr(0))(0) Else vValue = ""
 
          Case REG_DWORD
             lrc = RegQueryValueExInt32(lhKey, szValueName, 0&, lType, lValue, cch)

@@ -1,8 +1,6 @@
 Imports System.Globalization
 Imports System.Threading
 
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Class ToolsTests
    <Theory>
    <InlineData("fr-FR")>
