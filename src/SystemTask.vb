@@ -60,9 +60,9 @@ Public Class SystemTask
             ' nMaxCount counts characters, including the terminator.
             GetWindowText(_Handle, TabName, lTabNameLength + 2)
 
-            ' Decodes lTabNameLength + 1 characters, so the result ends with the terminator
-            ' character. A 5-character title gives 12 bytes, which is 6 characters.
-            Return System.Text.Encoding.Unicode.GetString(TabName, 0, lTabNameLength * 2 + 2)
+            ' Decodes the title's own lTabNameLength characters, without the terminator. A
+            ' 5-character title gives 10 bytes.
+            Return System.Text.Encoding.Unicode.GetString(TabName, 0, lTabNameLength * 2)
          Else
             Return ""
          End If

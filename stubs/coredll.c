@@ -441,3 +441,37 @@ int CheckPassword_API(const char *wPassword)
     const char *password = getenv("COREDLL_PASSWORD");
     return password && wPassword && strcmp(password, wPassword) == 0;
 }
+
+/* ---- Windows: each call goes to the host that the program registered (stubs/WindowHost.vb) ---- */
+
+typedef intptr_t (*WindowHostProc)(const char *call, intptr_t hWnd, int a, int b, intptr_t c);
+
+static WindowHostProc window_host;
+
+void SetWindowHost(WindowHostProc host)
+{
+    window_host = host;
+}
+
+static intptr_t ask_host(const char *call, intptr_t hWnd, int a, int b, intptr_t c)
+{
+    return window_host ? window_host(call, hWnd, a, b, c) : 0;
+}
+
+intptr_t GetCapture(void) { return ask_host("GetCapture", 0, 0, 0, 0); }
+intptr_t GetWindow(intptr_t hWnd, int uCmd) { return ask_host("GetWindow", hWnd, uCmd, 0, 0); }
+int GetWindowTextLength(intptr_t hWnd) { return ask_host("GetWindowTextLength", hWnd, 0, 0, 0); }
+int GetWindowText(intptr_t hWnd, unsigned char *lpString, int nMaxCount)
+{
+    return ask_host("GetWindowText", hWnd, nMaxCount, 0, (intptr_t)lpString);
+}
+int IsWindowVisible(intptr_t hWnd) { return ask_host("IsWindowVisible", hWnd, 0, 0, 0); }
+int SendMessageW(intptr_t hWnd, int wMsg, int wParam, int lParam)
+{
+    return ask_host("SendMessageW", hWnd, wMsg, wParam, lParam);
+}
+int GetWindowLongW(intptr_t hWnd, int nIndex) { return ask_host("GetWindowLongW", hWnd, nIndex, 0, 0); }
+int SetWindowLongW(intptr_t hWnd, int nIndex, int dwNewLong)
+{
+    return ask_host("SetWindowLongW", hWnd, nIndex, dwNewLong, 0);
+}
