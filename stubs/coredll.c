@@ -69,14 +69,17 @@ static Key *find_key(int root, const char *path, int create)
     return key;
 }
 
+static Key *handle_key(int hkey)
+{
+    return hkey > 0 && hkey < 256 ? handles[hkey] : NULL;
+}
+
 /* Resolves a root or an open handle and a subkey to a key, creating it and its parents on demand. */
 static Key *resolve_key(int hkey, const char *subkey, int create)
 {
     char path[1024], *cut;
-    Key *parent = NULL, *key = NULL;
-    if (hkey != HKEY_CURRENT_USER && hkey != HKEY_LOCAL_MACHINE) {
-        if (hkey <= 0 || hkey >= 256 || !(parent = handles[hkey])) return NULL;
-    }
+    Key *parent = NULL;
+    if (hkey != HKEY_CURRENT_USER && hkey != HKEY_LOCAL_MACHINE && !(parent = handle_key(hkey))) return NULL;
     while (subkey && *subkey == '\\') subkey++;
     snprintf(path, sizeof path, "%s%s%s", parent ? parent->path : "",
              parent && *parent->path && subkey && *subkey ? "\\" : "", subkey ? subkey : "");
@@ -84,8 +87,7 @@ static Key *resolve_key(int hkey, const char *subkey, int create)
         *cut = 0;
         find_key(parent ? parent->root : hkey, path, 1);
     }
-    key = find_key(parent ? parent->root : hkey, path, create);
-    return key;
+    return find_key(parent ? parent->root : hkey, path, create);
 }
 
 static int open_handle(Key *key, int *phkResult)
@@ -96,11 +98,6 @@ static int open_handle(Key *key, int *phkResult)
     handles[slot] = key;
     *phkResult = slot;
     return 0;
-}
-
-static Key *handle_key(int hkey)
-{
-    return hkey > 0 && hkey < 256 ? handles[hkey] : NULL;
 }
 
 static Value *find_value(Key *key, const char *name, int create)
