@@ -7,6 +7,8 @@ Public Class Sound
 #Region "Members"
    Private _SoundFile As String
    Private _SoundBytes() As Byte
+   ' The bytes of the last asynchronous play from memory, pinned until the next one replaces it.
+   Private Shared _PlayingBytes As Runtime.InteropServices.GCHandle
 #End Region
 
 #Region "Enums"
@@ -72,8 +74,12 @@ Public Class Sound
          End If
       Else
          If wAsync Then
-            ' SND_MEMORY needs the array to hold a complete WAV image, header included.
+            ' SND_MEMORY needs the array to hold a complete WAV image, header included. Playback
+            ' reads it after the call returns, so it stays pinned until the next one starts.
+            Dim wPinned As Runtime.InteropServices.GCHandle = Runtime.InteropServices.GCHandle.Alloc(_SoundBytes, Runtime.InteropServices.GCHandleType.Pinned)
             WCE_PlaySoundBytes(_SoundBytes, IntPtr.Zero, PlaySoundFlags.SND_ASYNC Or PlaySoundFlags.SND_MEMORY)
+            If _PlayingBytes.IsAllocated Then _PlayingBytes.Free()
+            _PlayingBytes = wPinned
          Else
             WCE_PlaySoundBytes(_SoundBytes, IntPtr.Zero, PlaySoundFlags.SND_MEMORY)
          End If
@@ -118,8 +124,10 @@ Public Class Sound
    Public Shared Sub Beep()
       ' GetExecutingAssembly loads the resource embedded in this library, unlike
       ' Tools.GetResource.
-      Dim wSound As New Sound(System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("NorriNor.General.ding.wav"))
-      wSound.Play(True)
+      Using wStream As IO.Stream = System.Reflection.Assembly.GetExecutingAssembly.GetManifestResourceStream("NorriNor.General.ding.wav")
+         Dim wSound As New Sound(wStream)
+         wSound.Play(True)
+      End Using
    End Sub
 #End Region
 End Class

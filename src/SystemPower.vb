@@ -30,7 +30,8 @@ Public Class SystemPower
    End Structure
 
    Private Declare Function GetSystemPowerStatusEx Lib "coredll.dll" ( _
-         ByRef pstatus As SYSTEM_POWER_STATUS_EX) As Boolean
+         ByRef pstatus As SYSTEM_POWER_STATUS_EX, _
+         ByVal fUpdate As Boolean) As Boolean
 #End Region
 
 #Region "Enum"
@@ -49,7 +50,7 @@ Public Class SystemPower
       Low = 2
       Critical = 4
       Charging = 8
-      NoSystemBattery = 127
+      NoSystemBattery = 128
       UnknowStatus = 255
    End Enum
 #End Region
@@ -96,7 +97,7 @@ Public Class SystemPower
 
 #Region "Methods"
    Public Shared Function Read() As Boolean
-      If GetSystemPowerStatusEx(_BatteryInfo) Then
+      If GetSystemPowerStatusEx(_BatteryInfo, True) Then
          ' Ticks are 100-nanosecond units of local time at the last successful read. They stay
          ' unchanged when the call fails.
          _TicksInfos = Now.Ticks

@@ -51,13 +51,14 @@ Public Class SystemTask
 
       Private Function GetText() As String
          Dim lTabNameLength As Integer
-         ' 1025 bytes hold 512 UTF-16 characters, terminator included.
-         Dim TabName(1024) As Byte
+         Dim TabName() As Byte
 
          lTabNameLength = GetWindowTextLength(_Handle)    'Obtenir le nom de la fenêtre de l'onglet
          If lTabNameLength > 0 Then                        'S'il y a un texte à obtenir...
 
-            ' nMaxCount counts characters, including the terminator.
+            ' nMaxCount counts characters, including the terminator. The buffer holds those
+            ' nMaxCount UTF-16 characters, two bytes each, whatever the title's length.
+            ReDim TabName((lTabNameLength + 2) * 2 - 1)
             GetWindowText(_Handle, TabName, lTabNameLength + 2)
 
             ' Decodes the title's own lTabNameLength characters, without the terminator. A

@@ -361,7 +361,7 @@ static int read_supply(const char *folder, const char *supply, const char *name,
     return ok;
 }
 
-int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *pstatus)
+int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *pstatus, int fUpdate)
 {
     const char *folder = getenv("COREDLL_POWER");
     char type[64], text[64];
@@ -371,7 +371,7 @@ int GetSystemPowerStatusEx(SYSTEM_POWER_STATUS_EX *pstatus)
     if (!folder) folder = "/sys/class/power_supply";
     memset(pstatus, 0, sizeof *pstatus);
     pstatus->ACLineStatus = 255;
-    pstatus->BatteryFlag = 127;
+    pstatus->BatteryFlag = 128; /* BATTERY_FLAG_NO_BATTERY */
     pstatus->BatteryLifePercent = 255;
     pstatus->BatteryLifeTime = pstatus->BatteryFullLifeTime = -1;
     pstatus->BackupBatteryFlag = pstatus->BackupBatteryLifePercent = 255;

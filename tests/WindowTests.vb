@@ -44,6 +44,8 @@ Public Class WindowTests
          Assert.Equal({wAlpha.Handle, wBeta.Handle}, {wFirst.Handle, wSecond.Handle})
          Assert.Equal({"Alpha", "Beta"}, {wFirst.Text, wSecond.Text})
          Assert.Equal({True, False}, {wFirst.Visible, wSecond.Visible})
+         wBeta.Text = New String("b"c, 600)
+         Assert.Equal(wBeta.Text, wSecond.Text)
       End Using
       Assert.Throws(Of ArgumentException)(Function() SystemTask.GetWindows(Nothing))
    End Sub
