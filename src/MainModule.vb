@@ -58,5 +58,5 @@ Module MainModule
 
     Friend Declare Function SHCreateShortcut Lib "Coredll" (ByVal szShortcut As String, ByVal szTarget As String) As Boolean
 
-    Friend Declare Function CheckPassword_API Lib "Coredll" Alias "CheckPassword_API" (ByVal wPassword As String) As Boolean
+    Friend Declare Function CheckPassword_API Lib "Coredll" Alias "CheckPassword" (ByVal wPassword As String) As Boolean
 End Module

@@ -433,7 +433,7 @@ int SHCreateShortcut(const char *szShortcut, const char *szTarget)
     return fclose(file) == 0 && ok;
 }
 
-int CheckPassword_API(const char *wPassword)
+int CheckPassword(const char *wPassword)
 {
     const char *password = getenv("COREDLL_PASSWORD");
     return password && wPassword && strcmp(password, wPassword) == 0;
