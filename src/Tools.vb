@@ -305,10 +305,10 @@ Public Class Tools
       hwndEdit = GetCapture()
       wTextBox.Capture = False
 
-      dwStyle = GetWindowLong(hwndEdit, -16)
+      dwStyle = GetWindowLong(hwndEdit, GWL_STYLE)
 
-      dwStyle = dwStyle Or &H2000
-      SetWindowLong(hwndEdit, -16, dwStyle)
+      dwStyle = dwStyle Or ES_NUMBER
+      SetWindowLong(hwndEdit, GWL_STYLE, dwStyle)
 
       Return True
    End Function
@@ -363,12 +363,12 @@ Public Class Tools
       Dim wHandle As IntPtr
       wHandle = GetHandle(wForm)
 
-      Dim mask As Integer = &HB0000
-      Dim attrib As Integer = &H80C00000
+      Dim mask As Integer = WS_SYSMENU Or WS_MINIMIZEBOX Or WS_MAXIMIZEBOX
+      Dim attrib As Integer = WS_POPUP Or WS_CAPTION
       ' This replaces the whole window style with attrib minus the mask bits, rather than adding
       ' to the current style.
       Dim lpWndStl As Integer = attrib And (Not mask)
-      SetWindowLong(wHandle, -16, lpWndStl)
+      SetWindowLong(wHandle, GWL_STYLE, lpWndStl)
       wForm.Size = wSize
       wForm.Location = wLocation
    End Sub
