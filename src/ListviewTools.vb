@@ -35,7 +35,7 @@ Public Class ListviewTools
         Dim wStyle As Integer = SendMessage(myHwnd, LVM_GETEXTENDEDLISTVIEWSTYLE, 0, 0)
         ' The current extended style is read first and ORed, so other extended styles are kept.
         wStyle = wStyle Or LVS_EX_GRIDLINES
-        SendMessage(myHwnd, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, CInt(wStyle))
+        SendMessage(myHwnd, LVM_SETEXTENDEDLISTVIEWSTYLE, 0, wStyle)
         Return True
     End Function
 

@@ -60,7 +60,7 @@ Public Class Sound
       ' ReDim takes an upper bound, so the array holds Length + 1 bytes. The stream is read from
       ' its current position.
       ReDim _SoundBytes(wSoundStream.Length)
-      wSoundStream.Read(_SoundBytes, 0, Fix(wSoundStream.Length))
+      wSoundStream.Read(_SoundBytes, 0, wSoundStream.Length)
    End Sub
 
    Public Sub Play(Optional ByVal wAsync As Boolean = True)

@@ -244,8 +244,7 @@ Public Class Tools
          ' 0100xxxx (Random 4 << 4 = &H40). This constructor reads bytes 6 and 7 as a
          ' little-endian field, so byte 7 is its high byte. In text form the third group starts
          ' with 4, and the fourth starts with 8, 9, A or B.
-         Dim wGuid As New Guid(bytes)
-         NewGUID = wGuid
+         NewGUID = New Guid(bytes)
       Finally
          ' The handle is released only when acquisition set one. It still runs when either native
          ' call throws.
