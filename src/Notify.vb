@@ -41,19 +41,19 @@ Public Class Notify
         If wApplication = "" Then Return False
         ' A Nothing date sends an all-zero SYSTEMTIME.
         If wDateTime = Nothing Then
-            Dim ui As New SYSTEMTIME
-            Return CeRunAppAtTime(wApplication, ui)
+            Dim wSystemTime As New SYSTEMTIME
+            Return CeRunAppAtTime(wApplication, wSystemTime)
         Else
-            Dim ui As New SYSTEMTIME
+            Dim wSystemTime As New SYSTEMTIME
             ' wDayOfWeek and wMilliseconds stay zero; only date and time down to seconds are
             ' passed.
-            ui.wYear = wDateTime.Year
-            ui.wMonth = wDateTime.Month
-            ui.wDay = wDateTime.Day
-            ui.wHour = wDateTime.Hour
-            ui.wMinute = wDateTime.Minute
-            ui.wSecond = wDateTime.Second
-            Return CeRunAppAtTime(wApplication, ui)
+            wSystemTime.wYear = wDateTime.Year
+            wSystemTime.wMonth = wDateTime.Month
+            wSystemTime.wDay = wDateTime.Day
+            wSystemTime.wHour = wDateTime.Hour
+            wSystemTime.wMinute = wDateTime.Minute
+            wSystemTime.wSecond = wDateTime.Second
+            Return CeRunAppAtTime(wApplication, wSystemTime)
         End If
     End Function
 
